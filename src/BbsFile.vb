@@ -394,6 +394,13 @@ Partial Public Class BbsFile
     End Property
     Public ReadOnly Property HighestNoteNo(PartNo As Integer) As Integer
         Get
+            Dim rtn As Integer = 0
+            For Each note As Byte In Notes(PartNo)
+                If note <> &HFF And (note And &H7F) > rtn Then
+                    rtn = note And &H7F
+                End If
+            Next
+            Return rtn
         End Get
     End Property
     Public Structure BPMInfo
@@ -420,7 +427,12 @@ Partial Public Class BbsFile
     End Property
     Public ReadOnly Property BPM(MeasureNo As Integer, BeatNo As Integer) As Integer
         Get
-            Return BPMChange(0).ChangeBPM
+            Dim index As Integer = 0
+            Do Until BPMChange(index).BPMChangeEND _
+                    Or BPMChange(index + 1).ChangePoint / 3 > MeasureNo * 16 + BeatNo
+                index += 1
+            Loop
+            Return BPMChange(index).ChangeBPM
         End Get
     End Property
     Public Structure KeyInfo
@@ -727,15 +739,15 @@ Partial Public Class BbsFile
         End If
     End Function
     Public Function RhythmNoteNoToName(InstNo As Integer, NoteNo As Integer) As String
-        If cBBRhythmTbl.Length >= InstNo - 42 Then
-            If cBBRhythmTbl(InstNo - 42).Split("|").Length >= NoteNo Then
+        If cBBRhythmTbl.Length > InstNo - 42 Then
+            If cBBRhythmTbl(InstNo - 42).Split("|").Length > NoteNo Then
                 Return cBBRhythmTbl(InstNo - 42).Split("|")(NoteNo)
             End If
         End If
         Return ""
     End Function
     Public Function InstNoToName(InstNo As Integer) As String
-        If cBBInstTbl.Split("|").Length >= InstNo Then
+        If cBBInstTbl.Split("|").Length > InstNo Then
             Return cBBInstTbl.Split("|")(InstNo)
         Else
             Return ""

@@ -209,5 +209,22 @@ Public Class BbsFileTests
         Assert.Equal("4C#", song.MelodyNoteNoToName(61))
         Assert.Equal("ワダイコセット", song.InstNoToName(48))
         Assert.Equal("カケゴエ", song.RhythmNoteNoToName(48, 10))
+        Assert.Equal("", song.InstNoToName(49))
+        Assert.Equal("", song.RhythmNoteNoToName(49, 1))
+        Assert.Equal("", song.RhythmNoteNoToName(48, 11))
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheHighestNoteLeavingOutTripletMarkers()
+        Assert.Equal(90, song.HighestNoteNo(0))
+        Assert.Equal(0, song.HighestNoteNo(2))
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheTempoAtAPosition()
+        Assert.Equal(120, song.BPM(0, 0))
+        Assert.Equal(120, song.BPM(1, 15))
+        Assert.Equal(150, song.BPM(2, 0))
+        Assert.Equal(150, song.BPM(3, 15))
     End Sub
 End Class
