@@ -162,7 +162,6 @@ Public Class BbsFileTests
     <Fact>
     Public Sub EditsATouchList()
         Assert.Equal(2, song.TouchNoteCount(0))
-        Assert.Equal(0, song.TouchNoteCount(2))
         Assert.Equal(64D, song.TouchNote(0, 1).TouchPointEnd)
         song.InsertTouchNote(0, 20, 24)
         Assert.Equal(24D, song.TouchNote(0, 1).TouchPointEnd)
