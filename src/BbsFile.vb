@@ -684,13 +684,14 @@ Partial Public Class BbsFile
     ''' <summary>
     ''' Each character is stored as its position in cBBCodeTbl minus one, and the first match wins
     ''' when a character appears twice. Characters not in the table, including half-width letters
-    ''' and digits, become &amp;H20. Text longer than the field is cut, and the rest of the field is
-    ''' zero-filled so getString stops there.
+    ''' and digits, become &amp;H20, and so does a half-width space, whose first match is the
+    ''' terminator 0. Text longer than the field is cut, and the rest of the field is zero-filled
+    ''' so getString stops there.
     ''' </summary>
     Private Sub setString(bfTarget As BinField, setValue As String)
         For i As Integer = bfTarget.Addres To bfTarget.Addres + bfTarget.Length - 1
             If i - bfTarget.Addres < setValue.Length Then
-                If InStr(cBBCodeTbl, setValue.Substring(i - bfTarget.Addres, 1)) Then
+                If InStr(cBBCodeTbl, setValue.Substring(i - bfTarget.Addres, 1)) > 1 Then
                     bbsBody(i) = InStr(cBBCodeTbl, setValue.Substring(i - bfTarget.Addres, 1)) - 1
                 Else
                     bbsBody(i) = &H20

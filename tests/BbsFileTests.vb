@@ -30,6 +30,9 @@ Public Class BbsFileTests
         song.Title1 = "ＡあaＺ"
         Assert.Equal("Ａあ　Ｚ", song.Title1)
         Assert.Equal(65, song.bbsBody(&H40))
+        ' A half-width space is stored as the full-width one, not as the terminator.
+        song.Title1 = "Ａ Ｂ"
+        Assert.Equal("Ａ　Ｂ", song.Title1)
         song.Title1 = "０１２３４５６７８９ＡＢＣＤＥＦＧＨ"
         Assert.Equal("０１２３４５６７８９ＡＢＣＤＥＦ", song.Title1)
         Assert.Equal("ＢＹ", song.Title2)
