@@ -634,7 +634,7 @@ Partial Public Class BbsFile
     End Property
     Private Function getBinary(bfTarget As BinField) As Byte()
         Dim rtn() As Byte
-        ReDim rtn(bfTarget.Length)
+        ReDim rtn(bfTarget.Length - 1)
         For i As Integer = bfTarget.Addres To bfTarget.Addres + bfTarget.Length - 1
             rtn(i - bfTarget.Addres) = bbsBody(i)
         Next
