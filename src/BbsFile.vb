@@ -676,7 +676,7 @@ Partial Public Class BbsFile
     End Function
     Private Sub setBinary(bfTarget As BinField, setValue As Byte())
         Dim index As Integer = &H0
-        For i As Integer = bfTarget.Addres To bfTarget.Addres + bfTarget.Length
+        For i As Integer = bfTarget.Addres To bfTarget.Addres + bfTarget.Length - 1
             bbsBody(i) = setValue(index)
             index += 1
         Next
