@@ -911,9 +911,9 @@ Partial Public Class BbsFile
         End With
     End Sub
     Public Sub SaveAsBbs(FilePath As String)
-        Dim fs As New System.IO.FileStream(FilePath, IO.FileMode.Create, System.IO.FileAccess.Write)
-        fs.Write(bbsBody, 0, bbsBody.Length - 1)
-        fs.Close()
+        Using fs As New System.IO.FileStream(FilePath, IO.FileMode.Create, System.IO.FileAccess.Write)
+            fs.Write(bbsBody, 0, bbsBody.Length - 1)
+        End Using
         Me._FilePath = FilePath
         Return
     End Sub
