@@ -551,7 +551,6 @@ Partial Public Class BbsFile
     Public ReadOnly Property BPMChangeCountMAX As Integer
         Get
             Dim rtn As Integer
-            Dim startAdr As Integer = BPMFieldAddress.Addres
             rtn = 0
             Do While BPMChange(rtn).BPMChangeEND = False
                 rtn += 1
@@ -571,7 +570,6 @@ Partial Public Class BbsFile
     Public ReadOnly Property BPMChangeCount As Integer
         Get
             Dim rtn As Integer = 0
-            Dim startAdr As Integer = BPMFieldAddress.Addres
             Do While BPMChange(rtn).BPMChangeEND = False
                 rtn += 1
             Loop
@@ -590,7 +588,6 @@ Partial Public Class BbsFile
     Public ReadOnly Property KeyChangeCountMAX(PartNo As Integer) As Integer
         Get
             Dim rtn As Integer
-            Dim startAdr As Integer = KeyFieldAddress(PartNo).Addres
             rtn = 0
             Do While KeyChange(PartNo, rtn).KeyChangeEND = False
                 rtn += 1
@@ -610,7 +607,6 @@ Partial Public Class BbsFile
     Public ReadOnly Property KeyChangeCount(PartNo As Integer) As Integer
         Get
             Dim rtn As Integer = 0
-            Dim startAdr As Integer = KeyFieldAddress(PartNo).Addres
             Do While KeyChange(PartNo, rtn).KeyChangeEND = False
                 rtn += 1
             Loop
@@ -625,7 +621,6 @@ Partial Public Class BbsFile
     Public ReadOnly Property TouchNoteCount(PartNo As Integer) As Integer
         Get
             Dim rtn As Integer = 0
-            Dim startAdr As Integer = KeyFieldAddress(PartNo).Addres
             Do While TouchNote(PartNo, rtn).TouchEnd = False
                 rtn += 1
             Loop
