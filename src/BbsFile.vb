@@ -244,21 +244,20 @@ Partial Public Class BbsFile
         Get
             Dim rtn As MelodyNoteInfo = New MelodyNoteInfo
 
-            ' Mid Voice Melody Note
-            Dim mvNotes = getBinary(New BinField(NotesFieldAddress(PartNo).Addres + MeasureNo * 16 + BeatNo, 3))
+            Dim slots = getBinary(New BinField(NotesFieldAddress(PartNo).Addres + MeasureNo * 16 + BeatNo, 3))
             ' Each measure is 16 one-byte beat slots, so beat b of measure m sits at offset
             ' m*16+b. The low 7 bits hold the note number.
-            rtn.NoteNo = mvNotes(0) And &H7F
+            rtn.NoteNo = slots(0) And &H7F
             ' Bit 7 set on the following slot means the note carries on into it. If that slot is
             ' &HFF, the triplet marker, the slot after it is checked instead.
-            If mvNotes(1) = &HFF Then
-                If (mvNotes(2) And &H80) = &H80 Then
+            If slots(1) = &HFF Then
+                If (slots(2) And &H80) = &H80 Then
                     rtn.EndNote = False
                 Else
                     rtn.EndNote = True
                 End If
             Else
-                If (mvNotes(1) And &H80) = &H80 Then
+                If (slots(1) And &H80) = &H80 Then
                     rtn.EndNote = False
                 Else
                     rtn.EndNote = True
@@ -266,7 +265,7 @@ Partial Public Class BbsFile
             End If
             ' A slot with bit 7 set continues an earlier note and zero is a rest, so neither one
             ' starts a note.
-            If (mvNotes(0) And &H80) = &H80 Or mvNotes(0) = 0 Then
+            If (slots(0) And &H80) = &H80 Or slots(0) = 0 Then
                 rtn.StartNote = False
             Else
                 rtn.StartNote = True
@@ -318,14 +317,13 @@ Partial Public Class BbsFile
         Get
             Dim rtn As RhythmNoteInfo = New RhythmNoteInfo
 
-            ' Mid Voice Rhythm Note
-            Dim mvNote As Byte = getBinary(New BinField(NotesFieldAddress(PartNo).Addres + MeasureNo * 16 + BeatNo, 1))(0)
+            Dim slot As Byte = getBinary(New BinField(NotesFieldAddress(PartNo).Addres + MeasureNo * 16 + BeatNo, 1))(0)
             ' One byte holds two rhythm notes. The high nibble (NoteNo1, 5 to 10) maps to the pad,
             ' L or R, and the low nibble (NoteNo2, 1 to 4) maps to the face buttons. &H63 gives
             ' Down and Y.
-            rtn.NoteNo = mvNote
-            rtn.NoteNo1 = (mvNote And &HF0) / &H10
-            rtn.NoteNo2 = mvNote And &HF
+            rtn.NoteNo = slot
+            rtn.NoteNo1 = (slot And &HF0) / &H10
+            rtn.NoteNo2 = slot And &HF
             ' Row 0 of cBBRhythmTbl belongs to instrument number 42, since RhythmNoteNoToName
             ' subtracts 42.
             rtn.NoteName1 = RhythmNoteNoToName(Part(PartNo).InstNo, rtn.NoteNo1)
