@@ -468,7 +468,6 @@ Partial Public Class BbsFile
         Get
             Dim index As Integer = 0
             Dim rtn As New KeyInfo
-            rtn = KeyChange(PartNo, 0)
             Do
                 rtn = KeyChange(PartNo, index)
                 index += 1
